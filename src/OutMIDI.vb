@@ -365,7 +365,7 @@ Public Class OutMIDI
             Public Function MidiChannelPrefix(ByVal Channel As Integer) As String
                 Dim RetStr As String = Nothing
 
-                RetStr += "FF 20 " + Convert.ToString(Channel, 16).PadLeft(2, "0")
+                RetStr += "FF 20 01 " + Convert.ToString(Channel, 16).PadLeft(2, "0")
 
                 Return RetStr
             End Function
@@ -378,6 +378,8 @@ Public Class OutMIDI
             Public Function Text(ByVal Value As String) As String
                 Dim RetStr As String = Nothing
 
+                RetStr += "FF 01 " + middata.DeltaTime(Enc.GetByteCount(Value)) + " " + middata.ByteToBinary(Enc.GetBytes(Value))
+
                 Return RetStr
             End Function
             ''' <summary>
@@ -389,7 +391,7 @@ Public Class OutMIDI
             Public Function Copyright(ByVal Value As String) As String
                 Dim RetStr As String = Nothing
 
-                RetStr += "FF 02 " + middata.ByteToBinary(Enc.GetBytes(Value))
+                RetStr += "FF 02 " + middata.DeltaTime(Enc.GetByteCount(Value)) + " " + middata.ByteToBinary(Enc.GetBytes(Value))
 
                 Return RetStr
             End Function
@@ -402,7 +404,7 @@ Public Class OutMIDI
             Public Function SequenceName(ByVal Value As String) As String
                 Dim RetStr As String = Nothing
 
-                RetStr += "FF 03 " + middata.ByteToBinary(Enc.GetBytes(Value))
+                RetStr += "FF 03 " + middata.DeltaTime(Enc.GetByteCount(Value)) + " " + middata.ByteToBinary(Enc.GetBytes(Value))
 
                 Return RetStr
             End Function
@@ -415,7 +417,7 @@ Public Class OutMIDI
             Public Function Lyrics(ByVal Value As String) As String
                 Dim RetStr As String = Nothing
 
-                RetStr += "FF 05 " + middata.ByteToBinary(Enc.GetBytes(Value))
+                RetStr += "FF 05 " + middata.DeltaTime(Enc.GetByteCount(Value)) + " " + middata.ByteToBinary(Enc.GetBytes(Value))
 
                 Return RetStr
             End Function
@@ -428,7 +430,7 @@ Public Class OutMIDI
             Public Function Marker(ByVal Value As String) As String
                 Dim RetStr As String = Nothing
 
-                RetStr += "FF 06 " + middata.ByteToBinary(Enc.GetBytes(Value))
+                RetStr += "FF 06 " + middata.DeltaTime(Enc.GetByteCount(Value)) + " " + middata.ByteToBinary(Enc.GetBytes(Value))
 
                 Return RetStr
             End Function
@@ -441,7 +443,7 @@ Public Class OutMIDI
             Public Function CuePoint(ByVal Value As String) As String
                 Dim RetStr As String = Nothing
 
-                RetStr += "FF 07 " + middata.ByteToBinary(Enc.GetBytes(Value))
+                RetStr += "FF 07 " + middata.DeltaTime(Enc.GetByteCount(Value)) + " " + middata.ByteToBinary(Enc.GetBytes(Value))
 
                 Return RetStr
             End Function
@@ -470,7 +472,7 @@ Public Class OutMIDI
             Public Function PeculiarMetaEvent(ByVal Value As String) As String
                 Dim RetStr As String = Nothing
 
-                RetStr += "FF 7F " + middata.ByteToBinary(Enc.GetBytes(Value))
+                RetStr += "FF 7F " + middata.DeltaTime(Enc.GetByteCount(Value)) + " " + middata.ByteToBinary(Enc.GetBytes(Value))
 
                 Return RetStr
             End Function
@@ -484,8 +486,8 @@ Public Class OutMIDI
                 Dim RetStr As String = Nothing
 
                 ' Value is inserted as given, so it must already be space-separated two-digit hex
-                ' bytes.
-                RetStr += "F0 " + Value + " F7"
+                ' bytes; the length counts them and the closing F7.
+                RetStr += "F0 " + middata.DeltaTime(Value.Replace(" ", Nothing).Length / 2 + 1) + " " + Value + " F7"
 
                 Return RetStr
             End Function

@@ -48,4 +48,27 @@ Public Class OutMIDITests
                                  0, &H90, &H3C, &H64, &H83, &H60, &H80, &H3C, 0, 0, &HFF, &H2F, 0},
                      Data.BinaryToByte(Text))
     End Sub
+
+    <Fact>
+    Public Sub TextMetaEventsCarryTypeShiftJisLengthAndText()
+        Dim Meta As New OutMIDI.Track.MetaEvent
+        Assert.Equal("FF 01 05 68 65 6C 6C 6F", Meta.Text("hello"))
+        Assert.Equal("FF 02 03 61 62 63", Meta.Copyright("abc"))
+        Assert.Equal("FF 03 06 82 B3 82 AD 82 E7", Meta.SequenceName("さくら"))
+        Assert.Equal("FF 05 03 61 62 63", Meta.Lyrics("abc"))
+        Assert.Equal("FF 06 03 61 62 63", Meta.Marker("abc"))
+        Assert.Equal("FF 07 03 61 62 63", Meta.CuePoint("abc"))
+        Assert.Equal("FF 7F 03 61 62 63", Meta.PeculiarMetaEvent("abc"))
+        Assert.StartsWith("FF 01 81 02 61 ", Meta.Text(New String("a"c, 130)))
+    End Sub
+
+    <Fact>
+    Public Sub ChannelPrefixHasLengthOne()
+        Assert.Equal("FF 20 01 05", New OutMIDI.Track.MetaEvent().MidiChannelPrefix(5))
+    End Sub
+
+    <Fact>
+    Public Sub ExclusiveMessageLengthCountsDataAndClosingF7()
+        Assert.Equal("F0 05 7E 7F 09 01 F7", New OutMIDI.Track.MetaEvent().ExclusiveMessage("7E 7F 09 01"))
+    End Sub
 End Class
