@@ -16,10 +16,9 @@ Public Class OutMIDI
         RetStr += arydata.ByteToBinary(Enc.GetBytes("MThd")) + " "
         ' The header chunk length is always 6: format, track count and division, two bytes each.
         RetStr += "00 00 00 06 "
-        ' CStr writes decimal after a fixed "0", so Format and Track give one two-digit byte only
-        ' for 0 to 9.
+        ' CStr writes decimal after a fixed "0", so Format gives one two-digit byte only for 0 to 9.
         RetStr += "00 0" + CStr(Format) + " "
-        RetStr += "00 0" + CStr(Track) + " "
+        RetStr += "00 " + Convert.ToString(Track, 16).PadLeft(2, "0").ToUpper + " "
         ' Division 01E0 is 480 ticks per quarter note; DeltaTime and NoteLength values count in
         ' these ticks.
         RetStr += "01 E0"
@@ -89,11 +88,10 @@ Public Class OutMIDI
         ''' <remarks></remarks>
         Public Function ByteToBinary(ByVal ByteArray() As Byte) As String
             ' ByteArray(0) is read first, so an empty array throws, and an empty string passed to
-            ' any text meta event does too. Convert.ToString does not pad, so a byte below 10 hex
-            ' comes out as one digit.
-            Dim RetStr As String = Convert.ToString(ByteArray(0), 16).ToUpper
+            ' any text meta event does too.
+            Dim RetStr As String = Convert.ToString(ByteArray(0), 16).PadLeft(2, "0").ToUpper
             For count As Integer = 1 To ByteArray.Length - 1
-                RetStr += " " + Convert.ToString(ByteArray(count), 16).ToUpper
+                RetStr += " " + Convert.ToString(ByteArray(count), 16).PadLeft(2, "0").ToUpper
             Next
             Return RetStr
         End Function
@@ -332,11 +330,11 @@ Public Class OutMIDI
             Dim 後 As String
             ' Value 0 becomes 4000 and is written E0 00 40, the centre position. The sum must stay
             ' within 0 to FFFF, that is Value from -8192 to 24575, or the four-digit split takes
-            ' the wrong digits.
+            ' the wrong digits. The low two digits hold the low 7 bits doubled, so they are halved.
             Dim Setsumei As String = Convert.ToString(Value, 16).PadLeft(4, "0")
 
             前 = Setsumei.Substring(0, 2).PadLeft(2, "0")
-            後 = Setsumei.Substring(2, 2).PadLeft(2, "0")
+            後 = Convert.ToString(Convert.ToInt32(Setsumei.Substring(2, 2), 16) \ 2, 16).PadLeft(2, "0")
 
             RetStr += "E" + Convert.ToString(Channel, 16) + " "
             ' The low byte goes first and the high byte second, the order MIDI uses for pitch bend

@@ -71,4 +71,24 @@ Public Class OutMIDITests
     Public Sub ExclusiveMessageLengthCountsDataAndClosingF7()
         Assert.Equal("F0 05 7E 7F 09 01 F7", New OutMIDI.Track.MetaEvent().ExclusiveMessage("7E 7F 09 01"))
     End Sub
+
+    <Fact>
+    Public Sub HeaderWritesTrackCountInHex()
+        Assert.Equal("4D 54 68 64 00 00 00 06 00 01 00 0C 01 E0", New OutMIDI().MidiHeader(1, 12))
+    End Sub
+
+    <Fact>
+    Public Sub PitchBendSplitsValuePlus8192IntoLowAndHigh7Bits()
+        Assert.Equal("E0 00 40", Events.PitchBendChange(0, 0))
+        Assert.Equal("E0 01 40", Events.PitchBendChange(0, 1))
+        Assert.Equal("E0 7F 3F", Events.PitchBendChange(0, -1))
+        Assert.Equal("E0 7F 7F", Events.PitchBendChange(0, 8191))
+        Assert.Equal("E0 00 00", Events.PitchBendChange(0, -8192))
+        Assert.Equal("E9 1C 3F", Events.PitchBendChange(9, -100))
+    End Sub
+
+    <Fact>
+    Public Sub ByteToBinaryPadsEachByteToTwoDigits()
+        Assert.Equal("4D 0A 00 FF", Data.ByteToBinary(New Byte() {&H4D, &HA, 0, &HFF}))
+    End Sub
 End Class
