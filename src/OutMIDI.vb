@@ -12,8 +12,8 @@ Public Class OutMIDI
     ''' <remarks></remarks>
     Public Function MidiHeader(ByVal Format As Integer, ByVal Track As Integer) As String
         Dim RetStr As String = Nothing
-        Dim arydata As GetData = New GetData
-        RetStr += arydata.ByteToBinary(Enc.GetBytes("MThd")) + " "
+        Dim middata As GetData = New GetData
+        RetStr += middata.ByteToBinary(Enc.GetBytes("MThd")) + " "
         ' The header chunk length is always 6: format, track count and division, two bytes each.
         RetStr += "00 00 00 06 "
         ' CStr writes decimal after a fixed "0", so Format gives one two-digit byte only for 0 to 9.
@@ -163,8 +163,8 @@ Public Class OutMIDI
                 If MidiDataList(count) = "0" Then MidiDataList(count) = "00"
             Next
             RetStr = Nothing
-            For Each Midier As String In MidiDataList
-                RetStr += Midier + " "
+            For Each HexByte As String In MidiDataList
+                RetStr += HexByte + " "
             Next
 
             Return RetStr.TrimEnd.ToUpper
@@ -331,10 +331,10 @@ Public Class OutMIDI
             ' Value 0 becomes 4000 and is written E0 00 40, the centre position. The sum must stay
             ' within 0 to FFFF, that is Value from -8192 to 24575, or the four-digit split takes
             ' the wrong digits. The low two digits hold the low 7 bits doubled, so they are halved.
-            Dim Setsumei As String = Convert.ToString(Value, 16).PadLeft(4, "0")
+            Dim HexValue As String = Convert.ToString(Value, 16).PadLeft(4, "0")
 
-            前 = Setsumei.Substring(0, 2).PadLeft(2, "0")
-            後 = Convert.ToString(Convert.ToInt32(Setsumei.Substring(2, 2), 16) \ 2, 16).PadLeft(2, "0")
+            前 = HexValue.Substring(0, 2).PadLeft(2, "0")
+            後 = Convert.ToString(Convert.ToInt32(HexValue.Substring(2, 2), 16) \ 2, 16).PadLeft(2, "0")
 
             RetStr += "E" + Convert.ToString(Channel, 16) + " "
             ' The low byte goes first and the high byte second, the order MIDI uses for pitch bend
