@@ -58,8 +58,6 @@ Public Class OutMIDI
         ''' <returns></returns>
         ''' <remarks></remarks>
         Public Function BinaryToByte(ByVal BinaryData As String) As Byte()
-            Dim Enc As System.Text.Encoding = System.Text.Encoding.GetEncoding(932) 'SJIS
-
             'スペース区切りの文字列を一旦配列化
             Dim ValueStr As String() = Split(BinaryData, " ")
 
@@ -70,7 +68,6 @@ Public Class OutMIDI
                 CalcData += " &H" + ValueStr(count)
             Next
 
-            ValueStr = New String(-1) {}
             ValueStr = Split(CalcData, " ")
 
             Dim ByteList As New List(Of Byte)
