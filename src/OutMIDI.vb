@@ -130,7 +130,7 @@ Public Class OutMIDI
 
             Dim doneDataList As String() = doneStr.Split(" ")
 
-            'さらに7bit*4で区切り有効な部分を取り出してining
+            'さらに7bit*4で区切り有効な部分を取り出す
             Dim RetStr As String = Nothing
             ' Once a group containing a 1 is found, every later group is kept, zeros included, so
             ' 128 keeps its low group and becomes 81 00.
